@@ -430,7 +430,7 @@ Public Class hyperv
                 Return False
             End If
         Catch ex As Exception
-            strLastErrMsg = ex.Message & " in FullSnapshotClone()"
+            strLastErrMsg = ex.Message & " in IsHyperV()"
             JalleLin.hyperv.WriteLog(strLastErrMsg)
             ' False also covers any failure, so it does not by itself mean that no VMs exist.
             Return False
