@@ -8,8 +8,6 @@ Module Program
         End If
         For Each vm As String In hv.GetHypervInstances()
             Dim strFolder As String = hv.GeneratePath(args(0))
-            ' A Completed left from the previous VM is not this VM's.
-            hv.HVStatus = "Ready"
             hv.CreateSnapShot(vm, strFolder)
             Do
                 Threading.Thread.Sleep(100)

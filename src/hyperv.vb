@@ -170,7 +170,7 @@ Public Class hyperv
     ''' <summary>
     ''' GetHypervInstances
     ''' </summary>
-    ''' <remarks>Returns a String collection that contains all the Hyper-v instances different than the one the application is running on.</remarks>
+    ''' <remarks>Returns a String collection that contains all the Hyper-v instances different than the one the application is running on, or Nothing when they cannot be listed.</remarks>
 
     Public Function GetHypervInstances() As String()
         Dim strName As String = String.Empty
@@ -197,8 +197,8 @@ Public Class hyperv
                 Next
 
             End Using
-            ' With no rows this becomes a zero-length array; if an exception occurs before this
-            ' line, the array from the previous call is returned.
+            ' With no rows this becomes a zero-length array; if an exception occurs, Nothing is
+            ' returned.
             ReDim Coleccion(dt.Rows.Count - 1)
 
             If Not dt Is Nothing And dt.Rows.Count > 0 Then
@@ -210,6 +210,7 @@ Public Class hyperv
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in GetHypervInstances()"
             JalleLin.hyperv.WriteLog(strLastErrMsg)
+            Coleccion = Nothing
         End Try
         Return Coleccion
     End Function
@@ -227,6 +228,10 @@ Public Class hyperv
             ' As a background thread it does not keep the process alive, so an export still in
             ' progress ends when the process exits.
             BackupThread.IsBackground = True
+            ' Set before the thread starts, so a poll right after this call never reads the
+            ' previous backup's Completed.
+            HVStatus = "Started"
+            HVProgress = 0
 
             BackupThread.Start()
 

@@ -81,6 +81,13 @@ Public Class HypervTests
         Assert.Equal("Completed", hv.HVStatus)
         Assert.Equal(100, hv.HVProgress)
         Assert.True(File.Exists(Path.Combine(target, "alpha", "disks", "disk.vhdx")))
+        ' A new backup's first poll shows its own status, not the Completed of the one before.
+        For k As Integer = 1 To 1000
+            hv.HVStatus = "Completed"
+            hv.CreateSnapShot("ghost", target)
+            Assert.NotEqual("Completed", hv.HVStatus)
+            Threading.SpinWait.SpinUntil(Function() hv.HVStatus = "Error")
+        Next
     End Sub
 
     <Fact>
