@@ -84,7 +84,7 @@ Public Class hyperv
     ''' <remarks> Creates a new log file if it does not exists or append info to the log file.</remarks>
     Public Shared Sub WriteLog(ByVal strMessage As String)
         Dim strLogFile As String = System.AppDomain.CurrentDomain.BaseDirectory
-        Dim strName, strDate As String
+        Dim strName As String
         ' One file per day: the date is written as yyyyMMdd digits, so each day's messages go to
         ' BaseDirectory & "Hyper-v" & those digits & ".log".
         strName = strLogFile & "Hyper-v" & Date.Now.ToString("yyyy-MM-dd").Replace("-", "") & ".log"
@@ -173,8 +173,6 @@ Public Class hyperv
     ''' <remarks>Returns a String collection that contains all the Hyper-v instances different than the one the application is running on, or Nothing when they cannot be listed.</remarks>
 
     Public Function GetHypervInstances() As String()
-        Dim strName As String = String.Empty
-        Dim b As Boolean = False
         ' A new table is made first because DynamicDataTable adds the same three columns again,
         ' and adding a duplicate column name to an existing table throws.
         dt = Nothing
@@ -189,9 +187,8 @@ Public Class hyperv
                 For Each vm In virtualizationService.GetVmList()
                     ' The VM whose name equals the host's machine name is left out of the list.
                     If Not strServer = vm Then
-                        b = True
                         ' IDs start at 1, and Running is always stored as True.
-                        dt.Rows.Add(i + 1, vm, b)
+                        dt.Rows.Add(i + 1, vm, True)
                         i = i + 1
                     End If
                 Next
@@ -314,8 +311,6 @@ Public Class hyperv
                 HVStatus = "Running"
                 HVProgress = 20
 
-                Dim strNameHVId As String = Nothing
-
                 If HVName = strNameHV Then
                     HVStatus = "Running"
                     HVProgress = 30
@@ -419,8 +414,6 @@ Public Class hyperv
     Public Function IsHyperV() As Boolean
         Dim i As Integer = 0
         Try
-            Dim strServer As String = System.Environment.MachineName
-
             Dim vm As String
             Using virtualizationService As VirtualSystemManagementService = New VirtualSystemManagementService()
                 For Each vm In virtualizationService.GetVmList()
