@@ -18,7 +18,7 @@ Public Class hyperv
 
     Public Coleccion() As String
 
-    Dim strHVStatus As String = "Ready" 'Ready,Starting,Running,Completed,Error
+    Dim strHVStatus As String = "Ready" 'Ready,Started,Running,Completed,Error
     Dim strHVError As String = ""
     Dim intHVProgress As Integer = 0
 
@@ -354,21 +354,21 @@ Public Class hyperv
             ' Same status contract as FullSnapshotClone: 0, 30, 80, 100, or Error with progress 0.
             HVStatus = "Started"
             HVProgress = 0
-            Using rootedVirtualizationService As VirtualSystemManagementService = New VirtualSystemManagementService()
+            Using virtualizationService As VirtualSystemManagementService = New VirtualSystemManagementService()
 
                 HVStatus = "Running"
                 HVProgress = 30
 
                 ' The import settings are read from the export folder before that same folder is
                 ' passed to the import.
-                Dim importSettings As Object = rootedVirtualizationService.GetVirtualSystemImportSettingData(strClonePath)
+                Dim importSettings As Object = virtualizationService.GetVirtualSystemImportSettingData(strClonePath)
 
-                rootedVirtualizationService.ImportVirtualSystemEx(strClonePath, importSettings)
+                virtualizationService.ImportVirtualSystemEx(strClonePath, importSettings)
 
                 HVStatus = "Running"
                 HVProgress = 80
 
-            End Using 'rootedVirtualizationService disposed
+            End Using 'virtualizationService disposed
 
             HVStatus = "Completed"
             HVProgress = 100
