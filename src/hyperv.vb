@@ -87,7 +87,7 @@ Public Class hyperv
         Dim strName As String
         ' One file per day: the date is written as yyyyMMdd digits, so each day's messages go to
         ' BaseDirectory & "Hyper-v" & those digits & ".log".
-        strName = strLogFile & "Hyper-v" & Date.Now.ToString("yyyy-MM-dd").Replace("-", "") & ".log"
+        strName = strLogFile & "Hyper-v" & Date.Now.ToString("yyyyMMdd") & ".log"
         ' Every failure here is swallowed, so a log write can never throw into the caller,
         ' including the background export thread.
         Try
@@ -147,7 +147,7 @@ Public Class hyperv
             If oProps Is Nothing Then
                 ' Columns come from the runtime type of the first element only; later elements are
                 ' filled using those same properties.
-                oProps = DirectCast(rec.[GetType](), Type).GetProperties()
+                oProps = rec.GetType().GetProperties()
                 For Each pi As PropertyInfo In oProps
                     Dim colType As Type = pi.PropertyType
                     ' Nullable(Of T) properties become columns of T, and null values are stored as
@@ -176,7 +176,7 @@ Public Class hyperv
         ' A new table is made first because DynamicDataTable adds the same three columns again,
         ' and adding a duplicate column name to an existing table throws.
         dt = Nothing
-        dt = New System.Data.DataTable
+        dt = New DataTable
         If Not dt Is Nothing Then DynamicDataTable()
         Try
             Dim strServer As String = System.Environment.MachineName
@@ -206,7 +206,7 @@ Public Class hyperv
             End If
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in GetHypervInstances()"
-            JalleLin.hyperv.WriteLog(strLastErrMsg)
+            WriteLog(strLastErrMsg)
             Coleccion = Nothing
         End Try
         Return Coleccion
@@ -237,7 +237,7 @@ Public Class hyperv
             Return True
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in CreateSnapShot()"
-            JalleLin.hyperv.WriteLog(strLastErrMsg)
+            WriteLog(strLastErrMsg)
 
             Return False
         End Try
@@ -257,7 +257,7 @@ Public Class hyperv
             Return True
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in HVBackupThread()"
-            JalleLin.hyperv.WriteLog(strLastErrMsg)
+            WriteLog(strLastErrMsg)
             Return False
         End Try
     End Function
@@ -333,7 +333,7 @@ Public Class hyperv
 
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in FullSnapshotClone()"
-            JalleLin.hyperv.WriteLog(strLastErrMsg)
+            WriteLog(strLastErrMsg)
             HVStatus = "Error"
             HVProgress = 0
             HVError = strLastErrMsg
@@ -376,7 +376,7 @@ Public Class hyperv
             Return True
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in ImportHyperV()"
-            JalleLin.hyperv.WriteLog(strLastErrMsg)
+            WriteLog(strLastErrMsg)
 
             HVStatus = "Error"
 
@@ -429,7 +429,7 @@ Public Class hyperv
             End If
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in IsHyperV()"
-            JalleLin.hyperv.WriteLog(strLastErrMsg)
+            WriteLog(strLastErrMsg)
             ' False also covers any failure, so it does not by itself mean that no VMs exist.
             Return False
         End Try
